@@ -455,6 +455,20 @@ SaltoQuad:
         Catch ex As Exception
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Only 1 to TriangleCount is read; any other index leaves the outputs unchanged.
+    ''' </summary>
+    Public Sub GetTriangle(ByRef idx As Integer, ByRef x1 As Double, ByRef y1 As Double, ByRef z1 As Double, ByRef i1 As Integer,
+    ByRef x2 As Double, ByRef y2 As Double, ByRef z2 As Double, ByRef i2 As Integer,
+    ByRef x3 As Double, ByRef y3 As Double, ByRef z3 As Double, ByRef i3 As Integer)
+        If (idx = 0) Or (idx > TriangleCount) Then Exit Sub
+        With Tr(idx)
+            x1 = .VertexA.X4 : y1 = .VertexA.Y4 : z1 = .VertexA.Z : i1 = .VertexA.T
+            x2 = .VertexB.X4 : y2 = .VertexB.Y4 : z2 = .VertexB.Z : i2 = .VertexB.T
+            x3 = .VertexC.X4 : y3 = .VertexC.Y4 : z3 = .VertexC.Z : i3 = .VertexC.T
+        End With
+    End Sub
 #End Region
 
 #Region "Curve Level"
@@ -962,6 +976,11 @@ saltopicc:
         End If
     End Sub
 #End Region
+
+    Private Sub Class_Initialize_Renamed()
+        Bx = InitBox3D()
+        Levels = New Collection
+    End Sub
 
     Public Sub New()
         Class_Initialize_Renamed()
