@@ -165,6 +165,79 @@ Public Class Triangulator
         End Select
     End Sub
 
+    ''' <summary>
+    ''' Loads the points of Pt and the constraints in Constr for GetTriangleMesh, replacing what an
+    ''' earlier call loaded. Constr may be Nothing; its PointLists are read by Model: csHull is the
+    ''' outer ring, csHole a hole ring and csPath a breakline. Other models are passed over.
+    ''' </summary>
+    Public Sub Initialise(ByRef Pt As PointList, ByRef Constr As Collection)
+        Dim j As Integer, First As Integer
+        Dim x As Double, y As Double, z As Double, t As Double
+        Num2 = 0 : TotVinc = 0 : numver2 = 0 : nHoles = 0
+        Bx = InitBox3D()
+        ReDim vincoli(vincoli_BufferMax)
+        For j = 1 To Pt.Count
+            Pt.GetPoint(j, x, y, z, t)
+            LoadPoint(x, y, z, t)
+        Next j
+        Num = Pt.Count
+        If Constr Is Nothing Then Exit Sub
+        ReDim indici(Constr.Count, 2)
+        ' Hull pairs come first, then each hole as one range of indici, then the breaklines.
+        For Each m As cEnumModel In {cEnumModel.csHull, cEnumModel.csHole, cEnumModel.csPath}
+            For Each C As PointList In Constr
+                If C.Model = m Then
+                    First = TotVinc + 1
+                    LoadConstraint(C, m <> cEnumModel.csPath)
+                    If m = cEnumModel.csHole And TotVinc >= First Then nHoles += 1 : indici(nHoles, 1) = First : indici(nHoles, 2) = TotVinc
+                End If
+            Next
+            If m = cEnumModel.csHull Then numver2 = TotVinc
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Stores each segment of C as a pair in vincoli. A ring whose last point is not its first is
+    ''' closed with one more segment back to the first.
+    ''' </summary>
+    Private Sub LoadConstraint(ByRef C As PointList, ByVal Ring As Boolean)
+        Dim j As Integer, First As Integer, Prev As Integer, Cur As Integer
+        Dim x As Double, y As Double, z As Double
+        For j = 1 To C.Count
+            C.GetPoint(j, x, y, z)
+            Cur = LoadPoint(x, y, z, Num2 + 1)
+            If j = 1 Then First = Cur Else AddSegment(Prev, Cur)
+            Prev = Cur
+        Next j
+        If Ring And Prev <> First Then AddSegment(Prev, First)
+    End Sub
+
+    Private Sub AddSegment(ByVal P1 As Integer, ByVal P2 As Integer)
+        For Each i As Integer In {P1, P2}
+            TotVinc += 1
+            CheckArray(2, TotVinc)
+            vincoli(TotVinc).X = punti_tr(i).X4
+            vincoli(TotVinc).Y = punti_tr(i).Y4
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Returns the index in punti_tr of the point at X, Y, adding it there when no loaded point
+    ''' has that place, since the triangulation cannot take two points at one place.
+    ''' </summary>
+    Private Function LoadPoint(ByVal X As Double, ByVal Y As Double, ByVal Z As Double, ByVal T As Double) As Integer
+        Dim j As Integer, p As Terrain14.Coord3
+        p.X4 = X : p.Y4 = Y : p.Z = Z : p.T = T
+        For j = 1 To Num2
+            If Equal(punti_tr(j), p, False) Then Return j
+        Next j
+        Num2 += 1
+        CheckArray(1, Num2)
+        punti_tr(Num2) = p
+        AssignBox3D(Bx, p)
+        Return Num2
+    End Function
+
     Public Function GetTriangleMesh() As TriangleMesh
 
         Try
