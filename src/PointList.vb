@@ -7,9 +7,9 @@ Public Class PointList
   Public Model As Triangulator.cEnumModel
   Public Elevation As Double
   Public Count As Integer
-  Private MaxCount As Integer
+  Private MaxCount As Integer = 150
   Public LastErrorCode As Triangulator.cExitCodes
-  Private Vert() As Coord3
+  Private Vert(MaxCount) As Coord3
   Private Bx As Box3
   Private ncpr As Integer
 
@@ -103,7 +103,7 @@ Public Class PointList
     Next j
     aConvexHull = aHull
     aHull = Nothing
-    Exit Function
+    Return aConvexHull
 errExit:       'Should never be at this point
     aHull.Model = Triangulator.cEnumModel.csHull
     ' Fallback outline is the four extent corners at the lowest elevation.
@@ -113,6 +113,7 @@ errExit:       'Should never be at this point
     aHull.AddVertex(Bx.Max.X4, Bx.Min.Y4, Bx.Min.Z)
     aConvexHull = aHull
     aHull = Nothing
+    Return aConvexHull
   End Function
 
   Public Sub AddVertex(ByRef X As Double, ByRef Y As Double,
@@ -152,5 +153,9 @@ errExit:       'Should never be at this point
   Private Sub Class_Initialize_Renamed()
     Model = Triangulator.cEnumModel.tdPoint
     Bx = InitBox3D()
+  End Sub
+
+  Public Sub New()
+    Class_Initialize_Renamed()
   End Sub
 End Class
