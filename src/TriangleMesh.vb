@@ -257,7 +257,7 @@ Partial Public Class TriangleMesh
                  pto3d(Quad(3)).X4, pto3d(Quad(3)).Y4, pto3d(Quad(3)).Z)
 
 SaltoQuad:
-        Loop While Quad_Dx_SX + 1 < Num_vertici_totali_quadgrid
+        Loop While Quad_Dx_SX < Num_vertici_totali_quadgrid
         Return qm
     End Function
 
