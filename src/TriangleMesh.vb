@@ -302,14 +302,17 @@ SaltoQuad:
                         If (Tolerance > 0 And Elevation1 >= Tolerance) Or
                         Tolerance = 0 Then
                             p1 = MidLine(Tr(i).VertexA, Tr(i).VertexB)         '/// A-B 
+                            plist.AddVertex(p1.X4, p1.Y4, InterpolateZ(p1.X4, p1.Y4))
                         End If
                         If (Tolerance > 0 And Elevation2 >= Tolerance) Or
                             Tolerance = 0 Then
                             p1 = MidLine(Tr(i).VertexB, Tr(i).VertexC)
+                            plist.AddVertex(p1.X4, p1.Y4, InterpolateZ(p1.X4, p1.Y4))
                         End If
                         If (Tolerance > 0 And Elevation3 >= Tolerance) Or
                             Tolerance = 0 Then
                             p1 = MidLine(Tr(i).VertexC, Tr(i).VertexA)
+                            plist.AddVertex(p1.X4, p1.Y4, InterpolateZ(p1.X4, p1.Y4))
                         End If
                 End Select
             End With
