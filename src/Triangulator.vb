@@ -212,7 +212,19 @@ Public Class Triangulator
         If Ring And Prev <> First Then AddSegment(Prev, First)
     End Sub
 
+    ''' <summary>
+    ''' Stores segment P1-P2 as a pair in vincoli. A loaded point that lies on it, strictly between
+    ''' its ends, splits it there, the one nearest P1 first, since GetTriangleMesh refuses a
+    ''' segment that runs through a point.
+    ''' </summary>
     Private Sub AddSegment(ByVal P1 As Integer, ByVal P2 As Integer)
+        Dim j As Integer, Near As Integer, s As Double, sNear As Double = 1
+        Dim dx As Double = punti_tr(P2).X4 - punti_tr(P1).X4, dy As Double = punti_tr(P2).Y4 - punti_tr(P1).Y4
+        For j = 1 To Num2
+            s = ((punti_tr(j).X4 - punti_tr(P1).X4) * dx + (punti_tr(j).Y4 - punti_tr(P1).Y4) * dy) / (dx * dx + dy * dy)
+            If s > 0 And s < sNear And Math.Abs((punti_tr(j).X4 - punti_tr(P1).X4) * dy - (punti_tr(j).Y4 - punti_tr(P1).Y4) * dx) < 0.001 * Math.Sqrt(dx * dx + dy * dy) Then Near = j : sNear = s
+        Next j
+        If Near > 0 Then AddSegment(P1, Near) : AddSegment(Near, P2) : Exit Sub
         For Each i As Integer In {P1, P2}
             TotVinc += 1
             CheckArray(2, TotVinc)
@@ -563,6 +575,7 @@ Public Class Triangulator
 
             If ntri_i = 0 Then
 
+                LastErrorCode = cExitCodes.ecWrongConstraints
                 Throw New Exception(StringTable.StringResources.GetEntry3() & cExitCodes.ecWrongConstraints.ToString)
 
             Else

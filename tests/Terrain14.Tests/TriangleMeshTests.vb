@@ -104,6 +104,10 @@ Public Class TriangleMeshTests
         Next
         ' Only the border edges, ten long, reach a Tolerance of 10.
         Assert.Equal(10, m.MultiPass(Nothing, 10, 1).PointCount)
+        ' Given the boundary the mesh was built with, the midpoints on it keep the same area.
+        Dim L = Constraint(Triangulator.cEnumModel.csHull, 0, 0, 10, 0, 10, 5, 5, 5, 5, 10, 0, 10)
+        Dim c As New Collection From {L}
+        Assert.Equal(75, Area(Loaded(Square(), L).GetTriangleMesh().MultiPass(c, 0, 1)), 9)
     End Sub
 
     <Fact>

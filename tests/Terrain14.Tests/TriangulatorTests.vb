@@ -37,10 +37,14 @@ Public Class TriangulatorTests
         For Each v In Triangles(m)
             Assert.False((v(0).X + v(1).X + v(2).X) / 3 > 5 And (v(0).Y + v(1).Y + v(2).Y) / 3 > 5)
         Next
-        ' The hull of the points as a boundary keeps the whole square; the ring closed by hand
-        ' gives the same mesh as the open one.
-        Dim p = Square()
-        Assert.Equal(100, Area(Loaded(p, p.GetConvexHull()).GetTriangleMesh()), 9)
+        ' The hull of the points as a boundary keeps the whole square, though it runs through the
+        ' middle point of each side of this grid; the ring closed by hand gives the same mesh as
+        ' the open one.
+        Dim p As New PointList
+        For i = 0 To 8
+            p.AddVertex(10 * (i Mod 3), 10 * (i \ 3), 0)
+        Next
+        Assert.Equal(400, Area(Loaded(p, p.GetConvexHull()).GetTriangleMesh()), 9)
         Dim closed = Constraint(Hull, 0, 0, 10, 0, 10, 5, 5, 5, 5, 10, 0, 10, 0, 0)
         Assert.Equal(Triangles(m), Triangles(Loaded(Square(), closed).GetTriangleMesh()))
     End Sub
@@ -71,8 +75,8 @@ Public Class TriangulatorTests
         Dim t = Loaded(New PointList)
         Assert.Null(t.GetTriangleMesh())
         Assert.Equal(Triangulator.cExitCodes.ecMissingData, t.LastErrorCode)
-        ' (0,0) to (6,8) runs through the point (3,4).
-        t = Loaded(Square(), Constraint(Path, 0, 0, 6, 8))
+        ' A hole around all the points leaves no triangle.
+        t = Loaded(Square(), Constraint(Hole, -1, -1, 11, -1, 11, 11, -1, 11))
         Assert.Null(t.GetTriangleMesh())
         Assert.Equal(Triangulator.cExitCodes.ecWrongConstraints, t.LastErrorCode)
         t = Loaded(Square())
