@@ -1196,8 +1196,9 @@ Public Class Triangulator
 
     ''' <summary>
     ''' Retriangulates one side of a constraint by trying every triple of its vertices. A triple is
-    ''' kept when it is not collinear, its circumcircle holds none of the side's other vertices, and
-    ''' its centroid lies inside the cavity outline.
+    ''' kept when it is not collinear, its circumcircle holds none of the side's other vertices by
+    ''' more than 0.001, its centroid lies inside the cavity outline, and none of its edges crosses
+    ''' one of a triangle kept before it.
     ''' </summary>
     Private Sub triangola_vincolo(ByRef pti() As Integer, ByRef Num As Integer, ByRef v() As Terrain14.triangleint, ByRef tri_elim() As Integer, ByRef num_tri As Object, ByRef punti() As Terrain14.Coord3, ByRef vertici() As Terrain14.XY, ByRef nv As Integer)
 
@@ -1212,6 +1213,7 @@ Public Class Triangulator
         Dim falso As Short
 
         Dim p4 As Terrain14.XY
+        Dim fatti(,) As Terrain14.XY, nfatti As Integer 'triangles kept in this call
 
         For i = 1 To Num - 2
 
@@ -1225,14 +1227,15 @@ Public Class Triangulator
 
                 flag_tr = 0
 
-                dx = p2.X - p1.X
-                dy = p2.Y - p1.Y
-                d(1) = Math.Sqrt(dx * dx + dy * dy)
-
                 For k = j + 1 To Num
 
                     p3.X = punti(pti(k)).X4
                     p3.Y = punti(pti(k)).Y4
+
+                    ' d() is sorted and reused below, so the length p1-p2 is taken for each k.
+                    dx = p2.X - p1.X
+                    dy = p2.Y - p1.Y
+                    d(1) = Math.Sqrt(dx * dx + dy * dy)
 
                     dx = p3.X - p2.X
                     dy = p3.Y - p2.Y
@@ -1273,7 +1276,9 @@ Public Class Triangulator
                             dx = XC - punti(pti(m)).X4
                             dy = YC - punti(pti(m)).Y4
                             d(1) = Math.Sqrt(dx * dx + dy * dy)
-                            If d(1) < RC Then GoTo 1000
+                            ' A vertex within 0.001 of the circle is on it, not inside, so that of
+                            ' four or more vertices on one circle the triples are chosen below.
+                            If d(1) < RC - 0.001 Then GoTo 1000
                         End If
                     Next m
 
@@ -1282,6 +1287,14 @@ Public Class Triangulator
                     ' Only a centroid reported as 4 or more is accepted. The hull and hole passes
                     ' treat 4 as fully inside.
                     If falso < 4 Then GoTo 1000
+
+                    ' A triple with an edge crossing an edge of a triangle already kept in this
+                    ' call would overlap it.
+                    For m = 1 To nfatti
+                        For n = 1 To 3
+                            If incrocia(p1, p2, fatti(n, m), fatti(n Mod 3 + 1, m)) Or incrocia(p2, p3, fatti(n, m), fatti(n Mod 3 + 1, m)) Or incrocia(p3, p1, fatti(n, m), fatti(n Mod 3 + 1, m)) Then GoTo 1000
+                        Next n
+                    Next m
 
                     For m = 1 To num_tri
 
@@ -1310,6 +1323,9 @@ Public Class Triangulator
                     v(ntri).Index3 = pti(k)
 
 2000:               flag_tr += 1
+                    nfatti += 1
+                    ReDim Preserve fatti(3, nfatti)
+                    fatti(1, nfatti) = p1 : fatti(2, nfatti) = p2 : fatti(3, nfatti) = p3
 
                     ' Stops after two triangles on edge i-j, since an edge borders at most two
                     ' triangles.
@@ -1324,6 +1340,14 @@ Public Class Triangulator
         Exit Sub
 
     End Sub
+
+    ''' <summary>
+    ''' True when segments a-b and c-d cross at a point strictly between the ends of each.
+    ''' </summary>
+    Private Function incrocia(ByVal a As Terrain14.XY, ByVal b As Terrain14.XY, ByVal c As Terrain14.XY, ByVal d As Terrain14.XY) As Boolean
+        Return ((b.X - a.X) * (c.Y - a.Y) - (b.Y - a.Y) * (c.X - a.X)) * ((b.X - a.X) * (d.Y - a.Y) - (b.Y - a.Y) * (d.X - a.X)) < 0 And
+               ((d.X - c.X) * (a.Y - c.Y) - (d.Y - c.Y) * (a.X - c.X)) * ((d.X - c.X) * (b.Y - c.Y) - (d.Y - c.Y) * (b.X - c.X)) < 0
+    End Function
 
     ''' <summary>
     ''' Hole pass: zeroes triangles whose centroid is fully inside the ring vincoli(1..k). Zeroed

@@ -71,6 +71,25 @@ Public Class TriangulatorTests
     End Sub
 
     <Fact>
+    Sub ConstraintsOverARegularGridNeitherLoseNorDoubleTriangles()
+        ' Four or more vertices of a side of the constraint often lie on one circle here.
+        Dim p As New PointList
+        For i = 0 To 24
+            p.AddVertex(i Mod 5, i \ 5, (i Mod 5) * (i \ 5))
+        Next
+        Assert.Equal(14, Area(Loaded(p, Constraint(Hole, 0.5, 0.5, 2.5, 0.5, 2.5, 1.5, 0.5, 1.5)).GetTriangleMesh()), 9)
+        Dim m = Loaded(p, Constraint(Path, 0, 0.5, 4, 3.5)).GetTriangleMesh()
+        Assert.Equal(16, Area(m), 9)
+        Assert.True(HasEdge(m, 0, 0.5, 2, 2))
+        p = New PointList
+        For i = 0 To 99
+            p.AddVertex(10 * (i Mod 10), 10 * (i \ 10), 0)
+        Next
+        m = Loaded(p, Constraint(Hull, 2, 3, 88, 3, 88, 44, 44, 44, 44, 88, 2, 88)).GetTriangleMesh()
+        Assert.Equal(86 * 41 + 44 * 42, Area(m), 9)
+    End Sub
+
+    <Fact>
     Sub FailuresGiveNothingAndTheirCode()
         Dim t = Loaded(New PointList)
         Assert.Null(t.GetTriangleMesh())
