@@ -145,8 +145,9 @@ Partial Public Class TriangleMesh
         End If
 
         ' Int truncates the side before dividing. A side of 240.7 with NumCells 10 gives a cell
-        ' size of 24.
+        ' size of 24. A side below one unit, as in degrees, is taken whole.
         Spostamento = Int(b.Max.X4 - b.Min.X4) / NumCells
+        If Spostamento = 0 Then Spostamento = (b.Max.X4 - b.Min.X4) / NumCells
 
         ' Node counts are cells plus one, so 240/24 gives 11 nodes per side.
         nx = Int((b.Max.X4 - b.Min.X4) / Spostamento) + 1
@@ -525,6 +526,7 @@ SaltoQuad:
                 End If
                 IntersezioneTriangolo_Piano(z1)
                 RRCount += 1
+                If RRCount >= MaxRR Then MaxRR *= 2 : ReDim Preserve RR(MaxRR)
             Next
             If kC = 0 Then
                 Return Nothing
@@ -534,6 +536,7 @@ SaltoQuad:
             Organizzacatene()
             Return Levels
         Catch ex As Exception
+            If LastErrorCode = Triangulator.cExitCodes.ecNoErrors Then LastErrorCode = Triangulator.cExitCodes.ecGeneralFailure
         End Try
     End Function
     Private Sub Organizzacatene()

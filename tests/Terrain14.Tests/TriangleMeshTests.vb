@@ -18,6 +18,14 @@ Public Class TriangleMeshTests
         Assert.Equal({(105.0, 105.0, Plane(5, 5) + 100), (105.0, 100.0, Plane(5, 0) + 100),
                       (110.0, 100.0, Plane(10, 0) + 100), (110.0, 105.0, Plane(10, 5) + 100)}, Quad(q, 4))
         Assert.Equal(100, m.GetSquareQuadMesh(10, -5, "0").QuadCount)
+        ' A mesh under one unit wide, as in degrees.
+        Dim p As New PointList
+        For Each xy In {(0, 0), (10, 0), (10, 10), (0, 10), (3, 4), (7, 6)}
+            p.AddVertex(xy.Item1 / 100, xy.Item2 / 100, 0)
+        Next
+        q = Loaded(p).GetTriangleMesh().GetSquareQuadMesh(2, -5, "0")
+        Assert.Equal(4, q.QuadCount)
+        Assert.Equal((0.1, 0.05, 0.0), Quad(q, 4)(3))
     End Sub
 
     <Fact>
@@ -49,8 +57,13 @@ Public Class TriangleMeshTests
         ' A given start replaces the lowest elevation, and a new call replaces the old levels.
         levels = m.InterpolateCurveLevel(5, 12)
         Assert.Equal({12.0, 17.0, 22.0, 27.0}, levels.Cast(Of PointList).Select(Function(l) l.Elevation))
-        ' A step beyond twice the range gives no level.
+        ' More levels than there is first room for: each step of 0.125 strictly inside 0..30.
+        Assert.Equal(239, m.InterpolateCurveLevel(0.125, -999).Count)
+        ' A step beyond twice the range gives no level, and a zero step fails.
         Assert.Null(m.InterpolateCurveLevel(100, -999))
+        Assert.Equal(Triangulator.cExitCodes.ecNoErrors, m.LastErrorCode)
+        Assert.Null(m.InterpolateCurveLevel(0, -999))
+        Assert.Equal(Triangulator.cExitCodes.ecGeneralFailure, m.LastErrorCode)
     End Sub
 
     <Fact>
