@@ -974,8 +974,7 @@ Public Class Triangulator
             If punti(latil(j)).X4 = v1.X And punti(latil(j)).Y4 = v1.Y Then
                 ris1 = latil(j)
                 latil(j) = 0
-            End If
-            If punti(latil(j)).X4 = v2.X And punti(latil(j)).Y4 = v2.Y Then
+            ElseIf punti(latil(j)).X4 = v2.X And punti(latil(j)).Y4 = v2.Y Then
                 ris2 = latil(j)
                 latil(j) = 0
             End If

@@ -68,6 +68,10 @@ Public Class TriangulatorTests
         m = Loaded(Square(), Constraint(Path, 1, 8, 5, 9, 9, 2)).GetTriangleMesh()
         Assert.True(HasEdge(m, 1, 8, 5, 9))
         Assert.True(HasEdge(m, 5, 9, 9, 2))
+        ' A line ending at the origin, the place an unset point index also reads.
+        m = Loaded(Square(), Constraint(Path, 7, 10, 0, 0)).GetTriangleMesh()
+        Assert.True(HasEdge(m, 7, 10, 0, 0))
+        Assert.Equal(100, Area(m), 9)
     End Sub
 
     <Fact>
