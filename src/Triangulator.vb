@@ -1178,9 +1178,9 @@ Public Class Triangulator
             pt(j).Y = punti(poligono(j)).Y4
         Next j
 
-        Call triangola_vincolo(lato_2, num_vert_lato_2, v, iv, num_tr_esclusi, punti, pt, flag_poligono)
+        Call triangola_vincolo(lato_2, num_vert_lato_2, v, iv, num_tr_esclusi, punti, pt, flag_poligono, ntri_i)
 
-        Call triangola_vincolo(lato_1, num_vert_lato_1, v, iv, num_tr_esclusi, punti, pt, flag_poligono)
+        Call triangola_vincolo(lato_1, num_vert_lato_1, v, iv, num_tr_esclusi, punti, pt, flag_poligono, ntri_i)
 
         ' Each new triangle takes a removed triangle's slot and zeroes its iv entry. Any nonzero
         ' entry left means the sides gave too few triangles, reported as -1.
@@ -1197,9 +1197,9 @@ Public Class Triangulator
     ''' Retriangulates one side of a constraint by trying every triple of its vertices. A triple is
     ''' kept when it is not collinear, its circumcircle holds none of the side's other vertices by
     ''' more than 0.001, its centroid lies inside the cavity outline, and none of its edges crosses
-    ''' one of a triangle kept before it.
+    ''' the outline or one of a triangle kept before it.
     ''' </summary>
-    Private Sub triangola_vincolo(ByRef pti() As Integer, ByRef Num As Integer, ByRef v() As Terrain14.triangleint, ByRef tri_elim() As Integer, ByRef num_tri As Object, ByRef punti() As Terrain14.Coord3, ByRef vertici() As Terrain14.XY, ByRef nv As Integer)
+    Private Sub triangola_vincolo(ByRef pti() As Integer, ByRef Num As Integer, ByRef v() As Terrain14.triangleint, ByRef tri_elim() As Integer, ByRef num_tri As Object, ByRef punti() As Terrain14.Coord3, ByRef vertici() As Terrain14.XY, ByRef nv As Integer, ByRef ntri_i As Integer)
 
         Dim i As Integer, j As Integer, k As Integer, m As Integer, n As Integer
         Dim p1 As Terrain14.XY, p2 As Terrain14.XY, p3 As Terrain14.XY
@@ -1287,8 +1287,11 @@ Public Class Triangulator
                     ' treat 4 as fully inside.
                     If falso < 4 Then GoTo 1000
 
-                    ' A triple with an edge crossing an edge of a triangle already kept in this
-                    ' call would overlap it.
+                    ' A triple with an edge crossing the cavity outline, or an edge of a triangle
+                    ' already kept in this call, would overlap a triangle outside or kept.
+                    For m = 1 To nv - 1
+                        If incrocia(p1, p2, vertici(m), vertici(m + 1)) Or incrocia(p2, p3, vertici(m), vertici(m + 1)) Or incrocia(p3, p1, vertici(m), vertici(m + 1)) Then GoTo 1000
+                    Next m
                     For m = 1 To nfatti
                         For n = 1 To 3
                             If incrocia(p1, p2, fatti(n, m), fatti(n Mod 3 + 1, m)) Or incrocia(p2, p3, fatti(n, m), fatti(n Mod 3 + 1, m)) Or incrocia(p3, p1, fatti(n, m), fatti(n Mod 3 + 1, m)) Then GoTo 1000
@@ -1311,7 +1314,8 @@ Public Class Triangulator
 
                     Next m
 
-                    ntri = num_tri + 1
+                    ntri_i += 1
+                    ntri = ntri_i
 
                     If ntri >= v.Length - 1 Then
                         ReDim Preserve v(ntri * 2)

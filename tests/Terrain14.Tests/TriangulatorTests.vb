@@ -72,6 +72,11 @@ Public Class TriangulatorTests
         m = Loaded(Square(), Constraint(Path, 7, 10, 0, 0)).GetTriangleMesh()
         Assert.True(HasEdge(m, 7, 10, 0, 0))
         Assert.Equal(100, Area(m), 9)
+        ' (9,5) lies just above the line, so the cavity above it is not convex.
+        m = Loaded(Constraint(Triangulator.cEnumModel.tdPoint, 7, 4, 12, 2, 9, 8, 7, 9, 9, 5), Constraint(Path, 5, 8, 15, 0)).GetTriangleMesh()
+        Assert.True(HasEdge(m, 5, 8, 15, 0))
+        Assert.Equal(7, m.TriangleCount)
+        Assert.Equal(30, Area(m), 9)
     End Sub
 
     <Fact>
