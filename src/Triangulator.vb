@@ -124,6 +124,7 @@ Public Class Triangulator
         For j = 1 To C.Count
 
             C.GetPoint(j, u, t, v, 0)
+            q = 0
 
             LHCount += 1
             ' LocHull and verti are 1-based. Slot 0 is never written.
@@ -632,7 +633,8 @@ Public Class Triangulator
         Catch
 
             ' Any exception ends here and the function returns Nothing. Callers read LastErrorCode
-            ' for the cause set before each throw.
+            ' for the cause set before each throw, or ecGeneralFailure for any other exception.
+            If LastErrorCode = cExitCodes.ecNoErrors Then LastErrorCode = cExitCodes.ecGeneralFailure
             Exit Function
 
         End Try
