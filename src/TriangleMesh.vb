@@ -327,7 +327,7 @@ SaltoQuad:
     End Function
     Private Function InterpolateZ(ByRef X As Double, ByRef Y As Double, Optional ByRef DefaultValue As Double = 0) As Double
         Try
-            Dim KI As Object
+            Dim KI As Integer
             Dim g As Integer
             Dim vtx(3) As XY
             Dim Delta, dx, dy, DeltaZ, z1, z2, z3 As Double

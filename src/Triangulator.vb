@@ -1201,7 +1201,7 @@ Public Class Triangulator
     ''' more than 0.001, its centroid lies inside the cavity outline, and none of its edges crosses
     ''' the outline or one of a triangle kept before it.
     ''' </summary>
-    Private Sub triangola_vincolo(ByRef pti() As Integer, ByRef Num As Integer, ByRef v() As Terrain14.triangleint, ByRef tri_elim() As Integer, ByRef num_tri As Object, ByRef punti() As Terrain14.Coord3, ByRef vertici() As Terrain14.XY, ByRef nv As Integer, ByRef ntri_i As Integer)
+    Private Sub triangola_vincolo(ByRef pti() As Integer, ByRef Num As Integer, ByRef v() As Terrain14.triangleint, ByRef tri_elim() As Integer, ByRef num_tri As Integer, ByRef punti() As Terrain14.Coord3, ByRef vertici() As Terrain14.XY, ByRef nv As Integer, ByRef ntri_i As Integer)
 
         Dim i As Integer, j As Integer, k As Integer, m As Integer, n As Integer
         Dim p1 As Terrain14.XY, p2 As Terrain14.XY, p3 As Terrain14.XY
