@@ -505,15 +505,15 @@ Public Module TerrModule
     Public Function atan2(ByRef Y As Double, ByRef X As Double) As Single
         If X = 0 Then
             If Y > 0 Then
-                atan2 = 1.5707964F
+                atan2 = Pi / 2
             ElseIf Y < 0 Then
-                atan2 = -1.5707964F
+                atan2 = -Pi / 2
             Else
                 atan2 = 0
             End If
         ElseIf Y = 0 Then
             If X < 0 Then
-                atan2 = 3.1415927F
+                atan2 = Pi
             Else
                 atan2 = 0
             End If

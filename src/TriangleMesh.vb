@@ -861,8 +861,8 @@ saltopicc:
                     .Z = Tr(i3).VertexC.Z
                 End With
                 ' Sentinels wide enough that any real Z replaces them on the first vertex.
-                pmax = -1 * 10 ^ 30
-                pmin = 1 * 10 ^ 30
+                pmax = -LargeValue
+                pmin = LargeValue
                 For i = 0 To 2
                     p = tri(i).Z
                     If p > pmax Then
