@@ -223,7 +223,7 @@ Public Class Triangulator
         Dim dx As Double = punti_tr(P2).X4 - punti_tr(P1).X4, dy As Double = punti_tr(P2).Y4 - punti_tr(P1).Y4
         For j = 1 To Num2
             s = ((punti_tr(j).X4 - punti_tr(P1).X4) * dx + (punti_tr(j).Y4 - punti_tr(P1).Y4) * dy) / (dx * dx + dy * dy)
-            If s > 0 And s < sNear And Math.Abs((punti_tr(j).X4 - punti_tr(P1).X4) * dy - (punti_tr(j).Y4 - punti_tr(P1).Y4) * dx) < 0.001 * Math.Sqrt(dx * dx + dy * dy) Then Near = j : sNear = s
+            If s > 0 And s < sNear And Math.Abs((punti_tr(j).X4 - punti_tr(P1).X4) * dy - (punti_tr(j).Y4 - punti_tr(P1).Y4) * dx) < mZero * Math.Sqrt(dx * dx + dy * dy) Then Near = j : sNear = s
         Next j
         If Near > 0 Then AddSegment(P1, Near) : AddSegment(Near, P2) : Exit Sub
         For Each i As Integer In {P1, P2}
@@ -735,20 +735,20 @@ Public Class Triangulator
 
                 ' Both bounding-box tests use a 0.001 tolerance in coordinate units, so the
                 ' crossing must lie on both segments.
-                If x >= xmin_lato - 0.001 And x <= xmax_lato + 0.001 And _
-                    y >= ymin_lato - 0.001 And y <= ymax_lato + 0.001 Then
+                If x >= xmin_lato - mZero And x <= xmax_lato + mZero And _
+                    y >= ymin_lato - mZero And y <= ymax_lato + mZero Then
 
-                    If x >= xmin_v - 0.001 And x <= xmax_v + 0.001 And _
-                        y >= ymin_v - 0.001 And y <= ymax_v + 0.001 Then
+                    If x >= xmin_v - mZero And x <= xmax_v + mZero And _
+                        y >= ymin_v - mZero And y <= ymax_v + mZero Then
 
                         ' A crossing at the constraint's own endpoints does not count.
-                        If Not (Math.Abs(x - v1.X) < 0.001 And Math.Abs(y - v1.Y) < 0.001 Or _
-                        Math.Abs(x - v2.X) < 0.001 And Math.Abs(y - v2.Y) < 0.001) Then
+                        If Not (Math.Abs(x - v1.X) < mZero And Math.Abs(y - v1.Y) < mZero Or _
+                        Math.Abs(x - v2.X) < mZero And Math.Abs(y - v2.Y) < mZero) Then
 
                             ' A crossing exactly at a triangle vertex means the segment runs
                             ' through an existing point, which is rejected.
-                            If Math.Abs(x - x_i) < 0.001 And Math.Abs(y - y_i) < 0.001 Or _
-                               Math.Abs(x - x_j) < 0.001 And Math.Abs(y - y_j) < 0.001 Then
+                            If Math.Abs(x - x_i) < mZero And Math.Abs(y - y_i) < mZero Or _
+                               Math.Abs(x - x_j) < mZero And Math.Abs(y - y_j) < mZero Then
 
                                 sistema_vincolo = -1
 
@@ -819,17 +819,17 @@ Public Class Triangulator
                 x = (m2 * v1.X - v1.Y - x_i * m1 + y_i) / (m2 - m1)
                 y = x * m2 - v1.X * m2 + v1.Y
 
-                If x >= xmin_lato - 0.001 And x <= xmax_lato + 0.001 And _
-                    y >= ymin_lato - 0.001 And y <= ymax_lato + 0.001 Then
+                If x >= xmin_lato - mZero And x <= xmax_lato + mZero And _
+                    y >= ymin_lato - mZero And y <= ymax_lato + mZero Then
 
-                    If x >= xmin_v - 0.001 And x <= xmax_v + 0.001 And _
-                        y >= ymin_v - 0.001 And y <= ymax_v + 0.001 Then
+                    If x >= xmin_v - mZero And x <= xmax_v + mZero And _
+                        y >= ymin_v - mZero And y <= ymax_v + mZero Then
 
-                        If Not (Math.Abs(x - v1.X) < 0.001 And Math.Abs(y - v1.Y) < 0.001 Or
-                        Math.Abs(x - v2.X) < 0.001 And Math.Abs(y - v2.Y) < 0.001) Then
+                        If Not (Math.Abs(x - v1.X) < mZero And Math.Abs(y - v1.Y) < mZero Or
+                        Math.Abs(x - v2.X) < mZero And Math.Abs(y - v2.Y) < mZero) Then
 
-                            If Math.Abs(x - x_i) < 0.001 And Math.Abs(y - y_i) < 0.001 Or _
-                               Math.Abs(x - x_j) < 0.001 And Math.Abs(y - y_j) < 0.001 Then
+                            If Math.Abs(x - x_i) < mZero And Math.Abs(y - y_i) < mZero Or _
+                               Math.Abs(x - x_j) < mZero And Math.Abs(y - y_j) < mZero Then
 
                                 sistema_vincolo = -1
 
@@ -895,17 +895,17 @@ Public Class Triangulator
                 x = (m2 * v1.X - v1.Y - x_i * m1 + y_i) / (m2 - m1)
                 y = x * m2 - v1.X * m2 + v1.Y
 
-                If x >= xmin_lato - 0.001 And x <= xmax_lato + 0.001 And _
-                    y >= ymin_lato - 0.001 And y <= ymax_lato + 0.001 Then
+                If x >= xmin_lato - mZero And x <= xmax_lato + mZero And _
+                    y >= ymin_lato - mZero And y <= ymax_lato + mZero Then
 
-                    If x >= xmin_v - 0.001 And x <= xmax_v + 0.001 And _
-                        y >= ymin_v - 0.001 And y <= ymax_v + 0.001 Then
+                    If x >= xmin_v - mZero And x <= xmax_v + mZero And _
+                        y >= ymin_v - mZero And y <= ymax_v + mZero Then
 
-                        If Not (Math.Abs(x - v1.X) < 0.001 And Math.Abs(y - v1.Y) < 0.001 Or _
-                        Math.Abs(x - v2.X) < 0.001 And Math.Abs(y - v2.Y) < 0.001) Then
+                        If Not (Math.Abs(x - v1.X) < mZero And Math.Abs(y - v1.Y) < mZero Or _
+                        Math.Abs(x - v2.X) < mZero And Math.Abs(y - v2.Y) < mZero) Then
 
-                            If Math.Abs(x - x_i) < 0.001 And Math.Abs(y - y_i) < 0.001 Or _
-                               Math.Abs(x - x_j) < 0.001 And Math.Abs(y - y_j) < 0.001 Then
+                            If Math.Abs(x - x_i) < mZero And Math.Abs(y - y_i) < mZero Or _
+                               Math.Abs(x - x_j) < mZero And Math.Abs(y - y_j) < mZero Then
 
                                 sistema_vincolo = -1
 
@@ -1086,14 +1086,14 @@ Public Class Triangulator
                 x = (m2 * v1.X - v1.Y - x_i * m1 + y_i) / (m2 - m1)
                 y = x * m2 - v1.X * m2 + v1.Y
 
-                If x >= xmin_lato - 0.001 And x <= xmax_lato + 0.001 And _
-                    y >= ymin_lato - 0.001 And y <= ymax_lato + 0.001 Then
+                If x >= xmin_lato - mZero And x <= xmax_lato + mZero And _
+                    y >= ymin_lato - mZero And y <= ymax_lato + mZero Then
 
-                    If x >= xmin_v - 0.001 And x <= xmax_v + 0.001 And _
-                        y >= ymin_v - 0.001 And y <= ymax_v + 0.001 Then
+                    If x >= xmin_v - mZero And x <= xmax_v + mZero And _
+                        y >= ymin_v - mZero And y <= ymax_v + mZero Then
 
-                        If Not (Math.Abs(x - v1.X) < 0.001 And Math.Abs(y - v1.Y) < 0.001 Or _
-                        Math.Abs(x - v2.X) < 0.001 And Math.Abs(y - v2.Y) < 0.001) Then
+                        If Not (Math.Abs(x - v1.X) < mZero And Math.Abs(y - v1.Y) < mZero Or _
+                        Math.Abs(x - v2.X) < mZero And Math.Abs(y - v2.Y) < mZero) Then
 
                             ' Edges that cross the constraint are dropped. The remaining edges
                             ' bound the cavity.
@@ -1258,7 +1258,7 @@ Public Class Triangulator
 
                     ' Collinear when the longest side equals the sum of the other two within
                     ' 0.001.
-                    If Math.Abs(d(3) - (d(1) + d(2))) < 0.001 Then GoTo 1000
+                    If Math.Abs(d(3) - (d(1) + d(2))) < mZero Then GoTo 1000
 
                     p4.X = (p1.X + p2.X + p3.X) / 3
                     p4.Y = (p1.Y + p2.Y + p3.Y) / 3
@@ -1279,7 +1279,7 @@ Public Class Triangulator
                             d(1) = Math.Sqrt(dx * dx + dy * dy)
                             ' A vertex within 0.001 of the circle is on it, not inside, so that of
                             ' four or more vertices on one circle the triples are chosen below.
-                            If d(1) < RC - 0.001 Then GoTo 1000
+                            If d(1) < RC - mZero Then GoTo 1000
                         End If
                     Next m
 
