@@ -161,34 +161,34 @@ Public Module TerrModule
     ''' q1 (1,0) and R 1.
     ''' </summary>
     Public Sub CircleInTriangle(ByRef p1 As Coord3, ByRef p2 As Coord3, ByRef P3 As Coord3, ByRef Pc As Coord3, ByRef R As Double, ByRef q1 As Coord3, ByRef q2 As Coord3, ByRef q3 As Coord3, Optional ByRef GetOnlyCentroid As Boolean = False)
-        Dim midP12, midP13, midP23 As Coord3
+        Dim copyP1, copyP2, copyP3 As Coord3
         Dim line1A, line1B, line2A, line2B As Coord3
-        Dim distP12, distP13, SG, SH As Double
-        midP12 = p1
-        midP13 = p2
-        midP23 = P3
-        distP12 = Distance(midP12.X4, midP12.Y4, midP13.X4, midP13.Y4)
-        SG = Distance(midP12.X4, midP12.Y4, midP23.X4, midP23.Y4)
-        SH = distP12 - SG
+        Dim sideLen, distP1P3, stretch As Double
+        copyP1 = p1
+        copyP2 = p2
+        copyP3 = P3
+        sideLen = Distance(copyP1.X4, copyP1.Y4, copyP2.X4, copyP2.Y4)
+        distP1P3 = Distance(copyP1.X4, copyP1.Y4, copyP3.X4, copyP3.Y4)
+        stretch = sideLen - distP1P3
         ' Moves the copy of P3 along p1 to P3 until it lies |p1p2| from p1, so the midpoint of p2
         ' and that point lies on the bisector at p1. In the example P3 becomes (0,4) and the
         ' midpoint is (2,2).
-        RedimLine(midP12, midP23, SH, 1)
-        midP13 = MidLine(midP13, midP23)
+        RedimLine(copyP1, copyP3, stretch, 1)
+        copyP2 = MidLine(copyP2, copyP3)
         line1A = p1
-        line1B = midP13
+        line1B = copyP2
 
-        midP12 = p1
-        midP13 = p2
-        midP23 = P3
-        distP12 = Distance(midP13.X4, midP13.Y4, midP23.X4, midP23.Y4)
-        ' SG still holds |p1P3|, so the copy of p1 is moved along P3 to p1 until it lies |p2P3|
-        ' from P3, which gives the bisector at P3.
-        SH = distP12 - SG
-        RedimLine(midP23, midP12, SH, 1)
-        midP12 = MidLine(midP13, midP12)
-        line2A = midP23
-        line2B = midP12
+        copyP1 = p1
+        copyP2 = p2
+        copyP3 = P3
+        sideLen = Distance(copyP2.X4, copyP2.Y4, copyP3.X4, copyP3.Y4)
+        ' distP1P3 still holds |p1P3|, so the copy of p1 is moved along P3 to p1 until it lies
+        ' |p2P3| from P3, which gives the bisector at P3.
+        stretch = sideLen - distP1P3
+        RedimLine(copyP3, copyP1, stretch, 1)
+        copyP1 = MidLine(copyP2, copyP1)
+        line2A = copyP3
+        line2B = copyP1
         ' The parallel flag is not checked, so for collinear vertices Pc keeps the value it came
         ' in with.
         LINE_INTERSECTION(line1A.X4, line1A.Y4, line1B.X4, line1B.Y4, line2A.X4, line2A.Y4, line2B.X4, line2B.Y4, Pc.X4, Pc.Y4)
