@@ -150,12 +150,12 @@ errExit:       'Should never be at this point
     If IsNothing(t) = False Then t = Vert(idx).T
   End Sub
 
-  Private Sub Class_Initialize_Renamed()
+  Private Sub Initialize()
     Model = Triangulator.cEnumModel.tdPoint
     Bx = InitBox3D()
   End Sub
 
   Public Sub New()
-    Class_Initialize_Renamed()
+    Initialize()
   End Sub
 End Class

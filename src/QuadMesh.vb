@@ -45,11 +45,11 @@ Public Class QuadMesh
     End With
   End Sub
 
-  Private Sub Class_Initialize_Renamed()
+  Private Sub Initialize()
     Bx = InitBox3D()
   End Sub
 
   Public Sub New()
-    Class_Initialize_Renamed()
+    Initialize()
   End Sub
 End Class

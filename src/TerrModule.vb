@@ -451,12 +451,12 @@ Public Module TerrModule
     End Function
 
     ''' <summary>
-    ''' punti is read from index 1 to napex. Loc_Renamed is set to 0 for fewer than 3 vertices. It
+    ''' punti is read from index 1 to napex. Location is set to 0 for fewer than 3 vertices. It
     ''' is 2 when the point matches a vertex within mZero, and 3 when it lies between two
     ''' consecutive vertices. It is 1 when the summed turning angle is near zero (outside) and 4
     ''' when its size exceeds Pi (inside). Otherwise it is left unchanged.
     ''' </summary>
-    Public Sub Inside(ByRef punti() As XY, ByRef napex As Integer, ByRef xpt As Double, ByRef ypt As Double, ByRef Loc_Renamed As Short)
+    Public Sub Inside(ByRef punti() As XY, ByRef napex As Integer, ByRef xpt As Double, ByRef ypt As Double, ByRef Location As Short)
         Dim minlocref As Double
         Dim A As Double
         Dim b As Double
@@ -465,12 +465,12 @@ Public Module TerrModule
         Dim i As Integer
 
         If napex < 3 Then
-            Loc_Renamed = 0
+            Location = 0
             Exit Sub
         End If
         For i = 1 To napex
             If (Math.Abs(xpt - punti(i).X) < mZero) And (Math.Abs(ypt - punti(i).Y) < mZero) Then
-                Loc_Renamed = 2
+                Location = 2
                 Exit Sub
             End If
         Next i
@@ -486,15 +486,15 @@ Public Module TerrModule
             ' A turn of Pi means the two vertices lie on opposite sides of the point along one
             ' line.
             If Math.Abs(b - Pi) < mZero Then
-                Loc_Renamed = 3
+                Location = 3
                 Exit Sub
             End If
             minlocref += b
         Next i
         If Math.Abs(minlocref) < mZero Then
-            Loc_Renamed = 1
+            Location = 1
         ElseIf Math.Abs(minlocref) > Pi Then
-            Loc_Renamed = 4
+            Location = 4
         End If
     End Sub
 

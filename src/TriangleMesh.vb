@@ -983,13 +983,13 @@ saltopicc:
     End Sub
 #End Region
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Initialize()
         Bx = InitBox3D()
         Levels = New Collection
     End Sub
 
     Public Sub New()
-        Class_Initialize_Renamed()
+        Initialize()
     End Sub
 
 
