@@ -512,7 +512,7 @@ Public Class Triangulator
                     vincoli(numver2) = vincoli(1)
 
                     ' Keeps only triangles whose centroid lies fully inside the outer hull.
-                    Call escludi_triangoli2(Tri, ntri_i, vincoli, numver2, punti_tr)
+                    Call escludi_triangoli_esterni(Tri, ntri_i, vincoli, numver2, punti_tr)
 
                 End If
 
@@ -1211,7 +1211,7 @@ Public Class Triangulator
         Dim lunghezza As Double
         Dim RC As Double, XC As Double, YC As Double
         Dim circumcircle(3, 2) As Double
-        Dim falso As Short
+        Dim posizione As Short
 
         Dim p4 As Terrain14.XY
         Dim fatti(,) As Terrain14.XY, nfatti As Integer 'triangles kept in this call
@@ -1283,11 +1283,11 @@ Public Class Triangulator
                         End If
                     Next m
 
-                    Call Inside(vertici, nv, p4.X, p4.Y, falso)
+                    Call Inside(vertici, nv, p4.X, p4.Y, posizione)
 
                     ' Only a centroid reported as 4 or more is accepted. The hull and hole passes
                     ' treat 4 as fully inside.
-                    If falso < 4 Then GoTo 1000
+                    If posizione < 4 Then GoTo 1000
 
                     ' A triple with an edge crossing the cavity outline, or an edge of a triangle
                     ' already kept in this call, would overlap a triangle outside or kept.
@@ -1362,7 +1362,7 @@ Public Class Triangulator
 
         Dim i As Integer
 
-        Dim falso As Short
+        Dim posizione As Short
 
         Dim p As Terrain14.XY
 
@@ -1374,9 +1374,9 @@ Public Class Triangulator
                 p.X = (punti(v(i).Index1).X4 + punti(v(i).Index2).X4 + punti(v(i).Index3).X4) / 3
                 p.Y = (punti(v(i).Index1).Y4 + punti(v(i).Index2).Y4 + punti(v(i).Index3).Y4) / 3
 
-                Call Inside(vincoli, k, p.X, p.Y, falso)
+                Call Inside(vincoli, k, p.X, p.Y, posizione)
 
-                If falso = 4 Then
+                If posizione = 4 Then
 
                     v(i).Index1 = 0
                     v(i).Index2 = 0
@@ -1394,11 +1394,11 @@ Public Class Triangulator
     ''' Hull pass, the reverse of escludi_triangoli: zeroes triangles whose centroid is not fully
     ''' inside the ring vincoli(1..k).
     ''' </summary>
-    Private Sub escludi_triangoli2(ByRef v() As Terrain14.triangleint, ByRef ntri_i As Integer, ByRef vincoli() As Terrain14.XY, ByRef k As Integer, ByRef punti() As Terrain14.Coord3)
+    Private Sub escludi_triangoli_esterni(ByRef v() As Terrain14.triangleint, ByRef ntri_i As Integer, ByRef vincoli() As Terrain14.XY, ByRef k As Integer, ByRef punti() As Terrain14.Coord3)
 
         Dim i As Integer
 
-        Dim falso As Short
+        Dim posizione As Short
 
         Dim p As Terrain14.XY
 
@@ -1409,9 +1409,9 @@ Public Class Triangulator
                 p.X = (punti(v(i).Index1).X4 + punti(v(i).Index2).X4 + punti(v(i).Index3).X4) / 3
                 p.Y = (punti(v(i).Index1).Y4 + punti(v(i).Index2).Y4 + punti(v(i).Index3).Y4) / 3
 
-                Call Inside(vincoli, k, p.X, p.Y, falso)
+                Call Inside(vincoli, k, p.X, p.Y, posizione)
 
-                If falso <> 4 Then 'point is not completely inside polygon
+                If posizione <> 4 Then 'point is not completely inside polygon
                     v(i).Index1 = 0
                     v(i).Index2 = 0
                     v(i).Index3 = 0
