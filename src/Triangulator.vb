@@ -286,7 +286,7 @@ Public Class Triangulator
 
             Dim iv1 As Integer, iv2 As Integer, iv3 As Integer
 
-            Dim vincoli() As XY
+            Dim anello() As XY
             Dim ntut, j1, nd, k1, k2, il As Integer
             Dim flag_ris As Integer
 
@@ -500,19 +500,18 @@ Public Class Triangulator
                 flag_ris = TotVinc
 
                 If numver2 > 0 Then
-                    ' This local vincoli shadows the field. From here Me.vincoli is the source and
-                    ' vincoli is the ring passed on.
-                    ReDim vincoli(0 To numver2)
+                    ' anello is the ring passed on, copied from Me.vincoli.
+                    ReDim anello(0 To numver2)
                     For j = 1 To numver2
-                        vincoli(j) = Me.vincoli(j)
+                        anello(j) = Me.vincoli(j)
                     Next j
 
                     ' The last slot is set to the first vertex so the ring given to the inside
                     ' test is closed.
-                    vincoli(numver2) = vincoli(1)
+                    anello(numver2) = anello(1)
 
                     ' Keeps only triangles whose centroid lies fully inside the outer hull.
-                    Call escludi_triangoli_esterni(Tri, ntri_i, vincoli, numver2, punti_tr)
+                    Call escludi_triangoli_esterni(Tri, ntri_i, anello, numver2, punti_tr)
 
                 End If
 
@@ -529,18 +528,18 @@ Public Class Triangulator
                             k2 = indici(j, 2)
                             nd = k2 - k1 + 1
 
-                            ReDim vincoli(0 To nd)
+                            ReDim anello(0 To nd)
                             il = 0
                             For k = k1 To k2
                                 il += 1
-                                vincoli(il) = Me.vincoli(k)
+                                anello(il) = Me.vincoli(k)
                             Next
 
-                            vincoli(nd) = vincoli(1)
+                            anello(nd) = anello(1)
 
                             ' Triangles with a centroid inside the hole are zeroed, not removed.
                             ' The pass below compacts them.
-                            Call escludi_triangoli(Tri, ntri_i, vincoli, nd, punti_tr)
+                            Call escludi_triangoli(Tri, ntri_i, anello, nd, punti_tr)
 
                         End If
 
