@@ -98,7 +98,6 @@ Public Module TerrModule
     ''' particular order. Nothing happens when Bottom &lt;= Top, and Top and Bottom are not changed.
     ''' </summary>
     Public Sub QuickSortPoints(ByRef Top As Integer, ByRef Bottom As Integer, ByRef ar() As Coord3)
-        Dim Middle As Integer
         Dim tmpSwap As Coord3
         Dim tmpTop, tmpBottom As Integer
         Dim PivotPoint As Double
